@@ -8,7 +8,7 @@ Imports VBLibrary
 ''' Limits how many workstations are logged in at once. It keeps one SIS_CTRL_ACESSO row per
 ''' NroEstacao with a hex timestamp in Controle.
 ''' </summary>
-Class o77Concorrencia
+Public Class o77Concorrencia
 	
     ' Declarações para a Implementação
     Private mCon As Connection = New Connection

@@ -1,0 +1,5 @@
+CREATE TABLE IF NOT EXISTS SIS_CTRL_ACESSO (
+    NroEstacao SMALLINT PRIMARY KEY,
+    Controle CHAR(14),
+    StatusConexao SMALLINT
+);

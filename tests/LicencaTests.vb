@@ -10,13 +10,17 @@ Public Class LicencaTests
         Return Licenca
     End Function
 
+    Private Shared Sub AssertLicenca(ByVal Licenca As CRLicencaUso, ByVal Modo As Short, ByVal Usuarios As Short, _
+                                     ByVal Colaboradores As Short, ByVal Vigencia As String)
+        Assert.Equal(Modo, Licenca.CR_Modo)
+        Assert.Equal(Usuarios, Licenca.CR_NroUsuarios)
+        Assert.Equal(Colaboradores, Licenca.CR_NroColaboradores)
+        Assert.Equal(Vigencia, Licenca.CR_MesAnoVigencia)
+    End Sub
+
     <Fact>
     Public Sub DecodesAFullCode()
-        Dim Licenca As CRLicencaUso = Decodifica("XXXXXXXXDAC4AE2170")
-        Assert.Equal(1S, Licenca.CR_Modo)
-        Assert.Equal(180S, Licenca.CR_NroUsuarios)
-        Assert.Equal(2600S, Licenca.CR_NroColaboradores)
-        Assert.Equal("122026", Licenca.CR_MesAnoVigencia)
+        AssertLicenca(Decodifica("XXXXXXXXDAC4AE2170"), 1, 180, 2600, "122026")
     End Sub
 
     <Theory>
@@ -30,10 +34,7 @@ Public Class LicencaTests
 
     <Fact>
     Public Sub LowerCaseHexDigitsReadAsUpperCase()
-        Dim Licenca As CRLicencaUso = Decodifica("XXXXXXXXDac4ae2170")
-        Assert.Equal(180S, Licenca.CR_NroUsuarios)
-        Assert.Equal(2600S, Licenca.CR_NroColaboradores)
-        Assert.Equal("122026", Licenca.CR_MesAnoVigencia)
+        AssertLicenca(Decodifica("XXXXXXXXDac4ae2170"), 1, 180, 2600, "122026")
     End Sub
 
     <Theory>
@@ -42,19 +43,14 @@ Public Class LicencaTests
     Public Sub ABlankCodeLeavesEveryPropertyAsItWas(ByVal Codigo As String)
         Dim Licenca As CRLicencaUso = Decodifica("XXXXXXXXBAC4AE2170")
         Licenca.CR_Decodifica(Codigo)
-        Assert.Equal(3S, Licenca.CR_Modo)
-        Assert.Equal(180S, Licenca.CR_NroUsuarios)
-        Assert.Equal(2600S, Licenca.CR_NroColaboradores)
-        Assert.Equal("122026", Licenca.CR_MesAnoVigencia)
+        AssertLicenca(Licenca, 3, 180, 2600, "122026")
     End Sub
 
     <Fact>
     Public Sub ACodeTooShortClampsTheCountsAndLeavesNoValidity()
         Dim Licenca As CRLicencaUso = Decodifica("XXXXXXXXDAC4AE2170")
         Licenca.CR_Decodifica("XXXXXXXXD")
-        Assert.Equal(0S, Licenca.CR_NroUsuarios)
-        Assert.Equal(0S, Licenca.CR_NroColaboradores)
-        Assert.Equal("", Licenca.CR_MesAnoVigencia)
+        AssertLicenca(Licenca, 1, 0, 0, "")
     End Sub
 
 End Class

@@ -335,18 +335,18 @@ Public Class o77Concorrencia
 
     Private Function fDelta(ByVal TimeStamp As String) As Integer
 
-        Dim Segs As Object = Nothing
-        Dim Minutos As Object = Nothing
-        Dim Horas As Object = Nothing
         Dim Dia As Object = Nothing
         Dim Mes As Object = Nothing
-        Dim Ano As Short
-        Dim strSegs As Object = Nothing
-        Dim strMinutos As Object = Nothing
-        Dim strHoras As Object = Nothing
+        Dim Ano As Object = Nothing
+        Dim Horas As Object = Nothing
+        Dim Minutos As Object = Nothing
+        Dim Segs As Short
         Dim strDia As Object = Nothing
         Dim strMes As Object = Nothing
-        Dim strAno As String = ""
+        Dim strAno As Object = Nothing
+        Dim strHoras As Object = Nothing
+        Dim strMinutos As Object = Nothing
+        Dim strSegs As String = ""
         Dim strNow As Object = Nothing
 
         Dim DataTimeStamp As Date
@@ -357,23 +357,23 @@ Public Class o77Concorrencia
             Exit Function
         End If
 
-        strSegs = Mid(TimeStamp, 1, 2)
-        strMinutos = Mid(TimeStamp, 3, 2)
-        strHoras = Mid(TimeStamp, 5, 4)
-        strDia = Mid(TimeStamp, 9, 2)
-        strMes = Mid(TimeStamp, 11, 2)
-        strAno = Mid(TimeStamp, 13, 2)
-        Segs = Me.fConvDec(strSegs)
-        Minutos = Me.fConvDec(strMinutos)
-        Horas = Me.fConvDec(strHoras)
+        strDia = Mid(TimeStamp, 1, 2)
+        strMes = Mid(TimeStamp, 3, 2)
+        strAno = Mid(TimeStamp, 5, 4)
+        strHoras = Mid(TimeStamp, 9, 2)
+        strMinutos = Mid(TimeStamp, 11, 2)
+        strSegs = Mid(TimeStamp, 13, 2)
         Dia = Me.fConvDec(strDia)
         Mes = Me.fConvDec(strMes)
         Ano = Me.fConvDec(strAno)
+        Horas = Me.fConvDec(strHoras)
+        Minutos = Me.fConvDec(strMinutos)
+        Segs = Me.fConvDec(strSegs)
 
         ' Positions 1-2, 3-4, 5-8, 9-10, 11-12 and 13-14 become day/month/year hour:minute:second
         ' in this text, matching SetTimeStamp's order.
-        DataTimeStamp = CDate(VB6Methods.Format6(Segs & "/" & Minutos & "/" & Horas & " " & _
-            Dia & ":" & Mes & ":" & Ano, "dd/mm/yyyy hh:mm:ss", 0, 0))
+        DataTimeStamp = CDate(VB6Methods.Format6(Dia & "/" & Mes & "/" & Ano & " " & _
+            Horas & ":" & Minutos & ":" & Segs, "dd/mm/yyyy hh:mm:ss", 0, 0))
 
         strNow = VB6Methods.Format6(Now, "dd/mm/yyyy hh:mm:ss", 0, 0)
 

@@ -180,45 +180,45 @@ Public Class o77Concorrencia
 
     Private Function fDecHex(ByVal Digito As Short) As String
 
-        Dim lngRetorno As String = ""
+        Dim strRetorno As String = ""
 
         Select Case Digito
 
             Case 0, 1, 2, 3, 4, 5, 6, 7, 8, 9
 
-                lngRetorno = CStr(Digito)
+                strRetorno = CStr(Digito)
 
             Case 10
 
-                lngRetorno = "A"
+                strRetorno = "A"
 
             Case 11
 
-                lngRetorno = "B"
+                strRetorno = "B"
 
             Case 12
 
-                lngRetorno = "C"
+                strRetorno = "C"
 
             Case 13
 
-                lngRetorno = "D"
+                strRetorno = "D"
 
             Case 14
 
-                lngRetorno = "E"
+                strRetorno = "E"
 
             Case 15
 
-                lngRetorno = "F"
+                strRetorno = "F"
 
             Case Else
 
-                lngRetorno = "*"
+                strRetorno = "*"
 
         End Select
 
-        fDecHex = lngRetorno
+        fDecHex = strRetorno
 
     End Function
 

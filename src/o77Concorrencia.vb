@@ -74,7 +74,7 @@ Public Class o77Concorrencia
     Public Sub SetTimeStamp(ByVal pNroEstacao As Short)
 
         Dim btNum(6) As Short
-        Dim btTissot As Short
+        Dim btIdx As Short
         Dim TimeStamp As String = ""
 
         btNum(0) = Day(Now)
@@ -84,9 +84,9 @@ Public Class o77Concorrencia
         btNum(4) = Minute(Now)
         btNum(5) = Second(Now)
 
-        For btTissot = 0 To 5
-            TimeStamp = TimeStamp & fConvHex(btNum(btTissot))
-        Next btTissot
+        For btIdx = 0 To 5
+            TimeStamp = TimeStamp & fConvHex(btNum(btIdx))
+        Next btIdx
 
         sGravaTimeStamp(pNroEstacao, TimeStamp)
 

@@ -141,7 +141,7 @@ Public Class CRLicencaUso
             Else
                 ' The month comes from the single hex digit at character 11, padded to two digits
                 ' (3 becomes "03"). The year from characters 10, 14 and 17 follows it unpadded.
-                mMAVigencia = VB6Methods.Format6(intAux, "0#", 0, 0) & _
+                mMAVigencia = VB6Methods.Format6(intAux, "0#", FirstDayOfWeek.System, FirstWeekOfYear.System) & _
                     CStr(intAux1 + intAux2 + intAux3)
             End If
         End If

@@ -373,9 +373,9 @@ Public Class o77Concorrencia
         ' Positions 1-2, 3-4, 5-8, 9-10, 11-12 and 13-14 become day/month/year hour:minute:second
         ' in this text, matching SetTimeStamp's order.
         DataTimeStamp = CDate(VB6Methods.Format6(Dia & "/" & Mes & "/" & Ano & " " & _
-            Horas & ":" & Minutos & ":" & Segs, "dd/mm/yyyy hh:mm:ss", 0, 0))
+            Horas & ":" & Minutos & ":" & Segs, "dd/mm/yyyy hh:mm:ss", FirstDayOfWeek.System, FirstWeekOfYear.System))
 
-        strNow = VB6Methods.Format6(Now, "dd/mm/yyyy hh:mm:ss", 0, 0)
+        strNow = VB6Methods.Format6(Now, "dd/mm/yyyy hh:mm:ss", FirstDayOfWeek.System, FirstWeekOfYear.System)
 
         ' Gives seconds from the stored time to now, and is negative if the stamp is later than
         ' now.
